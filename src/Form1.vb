@@ -687,6 +687,10 @@ Partial Public Class Form1
 
     End Sub
 
+    Private Sub Form1_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles Me.FormClosed
+        timeKillEvent(TimeID)
+    End Sub
+
     Public Sub AddCB(ByVal labindex As Integer, ByVal x As Integer, ByVal y As Integer, ByVal type As ComboBox, ByVal mComboBox() As ComboBox, ByVal mode As Boolean)
         Dim myPoint As Point
         ' Indices above Controls_NUM (40) get no control.

@@ -81,4 +81,24 @@ Namespace ECan
         PCAN_ERROR_OK = 0
         PCAN_ERROR_XMTFULL = 1     '  01 发送缓冲器没有空间
     End Enum
+
+    ''' <summary>
+    ''' The USB-CAN adapter's library, as Form1 calls it. Each function returns an ECANStatus.
+    ''' </summary>
+    Public Class ECANDll
+        Public Declare Function CanOpen Lib "ECAN.dll" (ByVal DevIndex As UInteger, ByVal Mode As UInteger, ByVal TxTimeout As UInteger, ByVal RxTimeout As UInteger, ByVal TxBufSize As UInteger, ByVal RxBufSize As UInteger, ByRef Com As UInteger) As ECANStatus
+        Public Declare Function CanClose Lib "ECAN.dll" (ByVal DevIndex As UInteger) As ECANStatus
+        Public Declare Function CanIoCtl Lib "ECAN.dll" (ByVal DevIndex As UInteger, ByVal Channel As UInteger, ByVal Cmd As UInteger, ByVal Param As ULong) As ECANStatus
+        Public Declare Function CanSetBaudrate Lib "ECAN.dll" (ByVal DevIndex As UInteger, ByVal Channel As UInteger, ByVal Baud As UInteger) As ECANStatus
+        Public Declare Function CanSend Lib "ECAN.dll" (ByVal DevIndex As UInteger, ByVal Channel As UInteger, ByVal Msgs() As CMSG, ByVal Count As UInteger) As ECANStatus
+        Private Declare Function CanReadTNative Lib "ECAN.dll" Alias "CanReadT" (ByVal DevIndex As UInteger, ByVal Channel As UInteger, ByRef Msg As CMSG_T, ByRef Count As UInteger, ByVal Overlapped As IntPtr) As ECANStatus
+
+        ''' <summary>
+        ''' Mono cannot marshal an Overlapped, so none is handed on; a blank one carries no event,
+        ''' and the read is the same without it.
+        ''' </summary>
+        Public Shared Function CanReadT(ByVal DevIndex As UInteger, ByVal Channel As UInteger, ByRef Msg As CMSG_T, ByRef Count As UInteger, ByVal Overlapped As System.Threading.Overlapped) As ECANStatus
+            Return CanReadTNative(DevIndex, Channel, Msg, Count, IntPtr.Zero)
+        End Function
+    End Class
 End Namespace
