@@ -263,7 +263,7 @@ Partial Public Class Form1
         RecCanMsgBuf(RecCanMsgHead).id = ID
         ' Low 4 bits are the data length; higher bits carry flags such as &H10.
         RecCanMsgBuf(RecCanMsgHead).len = Len And &HF         '代表长度
-        If (Len And &HFFFFFFFF) Then          '代表是远程帧
+        If (Len And &H10) Then          '代表是远程帧
             RecCanMsgBuf(RecCanMsgHead).rtr = &HFF
         Else
             RecCanMsgBuf(RecCanMsgHead).rtr = 0
@@ -623,8 +623,8 @@ Partial Public Class Form1
                     If Nodename = "Vendor_ID" Then
                         For i As Short = 0 To 19
                             aDevMess(i).vendor_ID(0) = CULng(("&h" + Reader.Value)) Mod 256
-                            aDevMess(i).vendor_ID(1) = (CULng(("&h" + Reader.Value)) \ 256)
-                            aDevMess(i).vendor_ID(2) = (CULng(("&h" + Reader.Value)) \ 65536)
+                            aDevMess(i).vendor_ID(1) = (CULng(("&h" + Reader.Value)) \ 256) Mod 256
+                            aDevMess(i).vendor_ID(2) = (CULng(("&h" + Reader.Value)) \ 65536) Mod 256
                             aDevMess(i).vendor_ID(3) = (CULng(("&h" + Reader.Value)) \ 16777216)
                         Next
                     ElseIf Nodename = "Product_Code" Then
@@ -810,6 +810,8 @@ Partial Public Class Form1
                                 SendData(2021, 0, 8, dat)
                                 Lssmode = 0
                                 LssTimer.Stop()
+                                bt_SetID.Enabled = True
+                                bt_SetBaud.Enabled = True
                                 If GUI = "en" Then
                                     MsgBox("Set Failed,Node ID Fault!")
                                 Else
@@ -828,6 +830,8 @@ Partial Public Class Form1
                                 SendData(2021, 0, 8, dat)
                                 Lssmode = 0
                                 LssTimer.Stop()
+                                bt_SetID.Enabled = True
+                                bt_SetBaud.Enabled = True
                                 If GUI = "en" Then
                                     MsgBox("Set Failed,Baud Fault!")
                                 Else
@@ -845,6 +849,8 @@ Partial Public Class Form1
                                 SendData(2021, 0, 8, dat)
                                 Lssmode = 0
                                 LssTimer.Stop()
+                                bt_SetID.Enabled = True
+                                bt_SetBaud.Enabled = True
                                 If GUI = "en" Then
                                     MsgBox("Set Failed,Save Fault!")
                                 Else
@@ -1102,10 +1108,10 @@ Partial Public Class Form1
                         DevList(i).mDevType = DevType
                         LstDev.Items(LstDev.Items.Count - 1).SubItems.Add(DevType)
                         Dim ss = "GCS"
-                        Dim s As Integer
+                        Dim s As Long
                         ' Byte 3 is most significant and the number is shown in decimal. Example:
                         ' bytes 10 27 00 00 (hex) give "GCS10000".
-                        s = &H1000000 * DevList(i).serial_number(3) + &H10000 * DevList(i).serial_number(2) + &H100 * DevList(i).serial_number(1) + DevList(i).serial_number(0)
+                        s = &H1000000L * DevList(i).serial_number(3) + &H10000 * DevList(i).serial_number(2) + &H100 * DevList(i).serial_number(1) + DevList(i).serial_number(0)
                         ss = ss & s.ToString
                         LstDev.Items(LstDev.Items.Count - 1).SubItems.Add(ss)
                         LstDev.Items(LstDev.Items.Count - 1).SubItems.Add(DevList(i).Devindex.ToString)
@@ -1298,6 +1304,8 @@ Partial Public Class Form1
                                 LssT = 0
                                 Lssmode = 0
                                 LssTimer.Stop()
+                                bt_SetID.Enabled = True
+                                bt_SetBaud.Enabled = True
                                 If GUI = "en" Then
                                     MsgBox("Set Failed,Over Time")
                                 Else

@@ -23,9 +23,17 @@ Public Class FormDriver
     Private Shared Function mono_runtime_set_main_args(ByVal argc As Integer, ByVal argv() As String) As Integer
     End Function
 
-    ''' <summary>Drive lines as in stubs/bus.txt; Nothing leaves ECAN_BUS unset (no adapter).</summary>
-    Public Sub New(Optional ByVal drives As String = Nothing)
-        mono_runtime_set_main_args(1, {GetType(FormDriver).Assembly.Location})
+    ''' <summary>
+    ''' Drive lines as in stubs/bus.txt; Nothing leaves ECAN_BUS unset (no adapter). Settings, when
+    ''' given, is the Settings.xml the form reads in place of the built one.
+    ''' </summary>
+    Public Sub New(Optional ByVal drives As String = Nothing, Optional ByVal settings As String = Nothing)
+        Dim exe = GetType(FormDriver).Assembly.Location
+        If settings IsNot Nothing Then
+            exe = IO.Directory.CreateDirectory(Bus & ".d").FullName & "/part.exe"
+            IO.File.WriteAllText(Bus & ".d/Settings.xml", settings)
+        End If
+        mono_runtime_set_main_args(1, {exe})
         IO.File.WriteAllText(Bus, drives)
         Environment.SetEnvironmentVariable("ECAN_BUS", If(drives Is Nothing, Nothing, Bus))
         Closer.Start()
@@ -103,5 +111,6 @@ Public Class FormDriver
         Pump(100)
         Closer.Stop()
         IO.File.Delete(Bus)
+        If IO.Directory.Exists(Bus & ".d") Then IO.Directory.Delete(Bus & ".d", True)
     End Sub
 End Class

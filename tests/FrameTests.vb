@@ -19,6 +19,12 @@ Public Class FrameTests
     End Sub
 
     <Fact>
+    Public Sub EventMessageHasTheNativeSixteenBytes()
+        Assert.Equal(8, Marshal.SizeOf(GetType(ECan.EvData)))
+        Assert.Equal(16, Marshal.SizeOf(GetType(ECan.EVMSG)))
+    End Sub
+
+    <Fact>
     Public Sub ReadSendMsgHandsOnAtMost15FramesACall()
         Using f As New Form1
             For i = 1 To 20

@@ -12,6 +12,10 @@ Public Class JobTests
             Assert.Equal({Serial123456 & "2 250 0", Serial10000 & "1 250 0"}, d.BusLines())
             Assert.Equal("扫描完毕!", d.Scan("262CABN"))
             Assert.Equal({"1 ISM-262CABN GCS10000 1", "2 ISM-262CABN GCS123456 2"}, d.Rows())
+            ' With the adapter gone no drive answers; the buttons come back after the timeout.
+            ECan.ECANDll.CanClose(0)
+            Assert.Equal("分配失败,操作超时", d.ClickForMessage(d.Ctl(Of Button)("bt_SetID")))
+            Assert.True(d.Ctl(Of Button)("bt_SetID").Enabled And d.Ctl(Of Button)("bt_SetBaud").Enabled)
         End Using
     End Sub
 

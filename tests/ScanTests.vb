@@ -6,13 +6,19 @@ Public Class ScanTests
 
     <Fact>
     Public Sub ScanListsEveryDriveOfTheChosenType()
-        Using d As New FormDriver(Bus)
+        Using d As New FormDriver(Bus & "00001234 00323632 4341424E 80000001 7 250 0" & vbLf)
             Assert.Equal("扫描完毕!", d.Scan("262CABN"))
             ' The search halves the serial range breadth first, so the lower serial comes first.
-            Assert.Equal({"5 ISM-262CABN GCS10000 5", "9 ISM-262CABN GCS123456 9"}, d.Rows())
-            Assert.Equal(2, d.RowControls(Of MyButtonTest)().Length)
-            Assert.Equal(2, d.RowControls(Of MyButtonTest1)().Length)
+            Assert.Equal({"5 ISM-262CABN GCS10000 5", "9 ISM-262CABN GCS123456 9", "7 ISM-262CABN GCS2147483649 7"}, d.Rows())
+            Assert.Equal(3, d.RowControls(Of MyButtonTest)().Length)
+            Assert.Equal(3, d.RowControls(Of MyButtonTest1)().Length)
             Assert.Equal("电机使能", d.RowControls(Of ComboBox)()(0).Text)
+        End Using
+        ' A vendor ID wider than 16 bits.
+        Dim settings = IO.File.ReadAllText(IO.Path.GetDirectoryName(GetType(Form1).Assembly.Location) & "/Settings.xml")
+        Using d As New FormDriver("12345678 00323632 4341424E 00002710 5 250 0", settings.Replace("00001234", "12345678"))
+            Assert.Equal("扫描完毕!", d.Scan("262CABN"))
+            Assert.Equal({"5 ISM-262CABN GCS10000 5"}, d.Rows())
         End Using
     End Sub
 
