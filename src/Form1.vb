@@ -810,8 +810,6 @@ Partial Public Class Form1
                                 SendData(2021, 0, 8, dat)
                                 Lssmode = 0
                                 LssTimer.Stop()
-                                bt_SetID.Enabled = True
-                                bt_SetBaud.Enabled = True
                                 If GUI = "en" Then
                                     MsgBox("Set Failed,Node ID Fault!")
                                 Else
@@ -830,8 +828,6 @@ Partial Public Class Form1
                                 SendData(2021, 0, 8, dat)
                                 Lssmode = 0
                                 LssTimer.Stop()
-                                bt_SetID.Enabled = True
-                                bt_SetBaud.Enabled = True
                                 If GUI = "en" Then
                                     MsgBox("Set Failed,Baud Fault!")
                                 Else
@@ -849,8 +845,6 @@ Partial Public Class Form1
                                 SendData(2021, 0, 8, dat)
                                 Lssmode = 0
                                 LssTimer.Stop()
-                                bt_SetID.Enabled = True
-                                bt_SetBaud.Enabled = True
                                 If GUI = "en" Then
                                     MsgBox("Set Failed,Save Fault!")
                                 Else
@@ -1226,13 +1220,15 @@ Partial Public Class Form1
         End If
 
         ' The loops cover every list row, so each row needs its Btnset and Btnmark from
-        ' LSSReadTimer_Tick.
+        ' LSSReadTimer_Tick. Once LssTimer stops, whether done or failed, the buttons come back.
         If LssTimer.Enabled Then
             For i As Short = 0 To LstDev.Items.Count - 1
                 Btnset(i).Enabled = False
                 Btnmark(i).Enabled = False
             Next
         Else
+            bt_SetID.Enabled = True
+            bt_SetBaud.Enabled = True
             For i As Short = 0 To LstDev.Items.Count - 1
                 Btnset(i).Enabled = True
                 Btnmark(i).Enabled = True
@@ -1304,8 +1300,6 @@ Partial Public Class Form1
                                 LssT = 0
                                 Lssmode = 0
                                 LssTimer.Stop()
-                                bt_SetID.Enabled = True
-                                bt_SetBaud.Enabled = True
                                 If GUI = "en" Then
                                     MsgBox("Set Failed,Over Time")
                                 Else

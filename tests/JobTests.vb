@@ -15,6 +15,7 @@ Public Class JobTests
             ' With the adapter gone no drive answers; the buttons come back after the timeout.
             ECan.ECANDll.CanClose(0)
             Assert.Equal("分配失败,操作超时", d.ClickForMessage(d.Ctl(Of Button)("bt_SetID")))
+            d.Pump(100)
             Assert.True(d.Ctl(Of Button)("bt_SetID").Enabled And d.Ctl(Of Button)("bt_SetBaud").Enabled)
         End Using
     End Sub
