@@ -194,7 +194,6 @@ Partial Public Class Form1
         Dim bResult As Object
         Dim i As Integer
         Dim sLen As UInt32
-        Dim dlc As Byte
         If gSendMsgBufHead = gSendMsgBufTail Then
             bResult = 0     '队列为空
         Else
@@ -202,12 +201,10 @@ Partial Public Class Form1
             Do
                 sMsg(i) = gSendMsgBuf(gSendMsgBufTail)          '复制出来
 
-                ReDim mMsg(i).Data(8)
                 mMsg(i).Data = gSendMsgBuf(gSendMsgBufTail).DATA
                 mMsg(i).ID = gSendMsgBuf(gSendMsgBufTail).ID
                 mMsg(i).Len = gSendMsgBuf(gSendMsgBufTail).LEN
                 mMsg(i).Timestamp = gSendMsgBuf(gSendMsgBufTail).Timestamp
-                dlc = sMsg(i).LEN And &HF    '长度
                 gSendMsgBufTail += 1
                 If gSendMsgBufTail >= SEND_MSG_BUF_MAX Then
                     gSendMsgBufTail = 0
@@ -304,22 +301,16 @@ Partial Public Class Form1
     End Function
     Public Sub ReadMessages(ByVal mCh As Byte) '从pcan设备中读取数据
         Dim m_can As New ECan.CMSG_T
-        Dim m_Msgbuff As New MessageStatus.TPCANMsg
         Dim fres As UInt32 = 1
         Dim n As Integer = 0
-        Dim poo As New Threading.Overlapped
+        Dim m_Overlapped As New Threading.Overlapped
         ' One frame per CanReadT call, at most 1000 per tick; fres is the in/out count and is
         ' reset to 1 each pass.
         Do
             fres = 1
 
-            If ECan.ECANDll.CanReadT(index, (mCh + 1), m_can, fres, poo) = ECan.ECANStatus.PCAN_ERROR_OK And fres > 0 Then
-                m_Msgbuff.ID = m_can.ID
-                m_Msgbuff.LEN = m_can.Len
-                m_Msgbuff.DATA = m_can.Data
-                m_Msgbuff.Timestamp = m_can.Timestamp
-
-                CanRec(m_Msgbuff.LEN, m_Msgbuff.ID, m_Msgbuff.DATA)
+            If ECan.ECANDll.CanReadT(index, (mCh + 1), m_can, fres, m_Overlapped) = ECan.ECANStatus.PCAN_ERROR_OK And fres > 0 Then
+                CanRec(m_can.Len, m_can.ID, m_can.Data)
 
 
             Else
@@ -425,7 +416,7 @@ Partial Public Class Form1
         Threading.Thread.Sleep(10)
         ' Only PCAN_ERROR_XMTFULL counts as failure; the configuration errors above only show a
         ' message and do not end the check.
-        If ECan.ECANDll.CanSetBaudrate(index, 1, CType(mbaud, UInt32)) = ECan.ECANStatus.PCAN_ERROR_XMTFULL Then  '配置比特率
+        If ECan.ECANDll.CanSetBaudrate(index, 1, mbaud) = ECan.ECANStatus.PCAN_ERROR_XMTFULL Then  '配置比特率
             If GUI = "zh" Then
                 MsgBox("设备识别错误！")
             Else
@@ -784,12 +775,10 @@ Partial Public Class Form1
         Dim id As UInt32
         Dim len As Byte
         Dim dat(8) As Byte
-        Dim ldat() As Byte
         Do While (RecData(id, len, dat) And mOpenUsbcanOK)                                     '从接收队列中读取数据
             ' Only 8-byte frames on &H7E4 are handled; CanRec always gives 8 data bytes, so dat(0)
             ' to dat(7) are readable.
             If (id = &H7E4 And len = 8) Then
-                ldat = New Byte(3) {}
                 Select Case dat(0)                                         ' 根据功能码分类处理
                     Case &H11
                         If LssTimer.Enabled And Lssmode = 3 Then
