@@ -379,7 +379,7 @@ Partial Public Class Form1
         ldat = CType(haddr, UInt32) + CType(laddr, UInt32) * &H100000000
         res = ECan.ECANDll.CanIoCtl(index, 1, &H4000000C, ldat)
 
-        If (res <> 0) Then
+        If (res <> ECan.ECANStatus.PCAN_ERROR_OK) Then
             If GUI = "zh" Then
                 MsgBox("工作模式配置错误！")
             Else
@@ -391,7 +391,7 @@ Partial Public Class Form1
 
         res = ECan.ECANDll.CanIoCtl(index, 1, &H4000001C Or &H40000000, 231)  '&H40000000(读取),&H80000000(设置)
 
-        If (res <> 0) Then
+        If (res <> ECan.ECANStatus.PCAN_ERROR_OK) Then
             If GUI = "zh" Then
                 MsgBox("工作模式配置错误！")
             Else
@@ -404,7 +404,7 @@ Partial Public Class Form1
 
         res = ECan.ECANDll.CanIoCtl(index, 1, &H4000001C Or &H40000000, &H1000000E7)  '&H40000000(读取),&H80000000(设置)
 
-        If (res <> 0) Then
+        If (res <> ECan.ECANStatus.PCAN_ERROR_OK) Then
             If GUI = "zh" Then
                 MsgBox("工作模式配置错误！")
             Else
@@ -434,7 +434,7 @@ Partial Public Class Form1
         ' Up to 11 tries; the first send the adapter accepts (0) counts as success, and no reply
         ' is awaited.
         For a = 0 To 10
-            If ECan.ECANDll.CanSend(index, 1, msgmini, c) = 0 Then
+            If ECan.ECANDll.CanSend(index, 1, msgmini, c) = ECan.ECANStatus.PCAN_ERROR_OK Then
                 checkbaud = True
                 Exit Function
             End If
@@ -457,7 +457,7 @@ Partial Public Class Form1
             ' Adapters 0 to 5 are tried in turn and the first to open is used; index 6 means none
             ' opened, which the close path also checks.
             For i = 0 To 5
-                If ECan.ECANDll.CanOpen(i, 3, 1000, 1000, 100, 100, com) = 0 Then
+                If ECan.ECANDll.CanOpen(i, 3, 1000, 1000, 100, 100, com) = ECan.ECANStatus.PCAN_ERROR_OK Then
                     index = i
                     Exit For
                 End If
@@ -475,7 +475,7 @@ Partial Public Class Form1
             End If
             Threading.Thread.Sleep(10)
             res = ECan.ECANDll.CanIoCtl(index, 1, &H40000086, 0)  'USB_Init
-            If (res <> 0) Then
+            If (res <> ECan.ECANStatus.PCAN_ERROR_OK) Then
                 If GUI = "zh" Then
                     MsgBox("USB初始化错误!")
                 Else
@@ -507,7 +507,7 @@ Partial Public Class Form1
                 startcan = True
                 Exit Function
             End If
-            If ECan.ECANDll.CanClose(index) <> 0 Then
+            If ECan.ECANDll.CanClose(index) <> ECan.ECANStatus.PCAN_ERROR_OK Then
                 startcan = True
             Else
                 startcan = False
@@ -524,7 +524,7 @@ Partial Public Class Form1
         laddr = 48
         ldat = CType(haddr, UInt32) + CType(laddr, UInt32) * &H100000000
         res = ECan.ECANDll.CanIoCtl(index, 1, &H4000000C, ldat)
-        If (res <> 0) Then
+        If (res <> ECan.ECANStatus.PCAN_ERROR_OK) Then
             If GUI = "zh" Then
                 MsgBox("工作模式配置错误！")
             Else
@@ -538,7 +538,7 @@ Partial Public Class Form1
 
         res = ECan.ECANDll.CanIoCtl(index, 1, &H4000001C Or &H40000000, 3)  '&H40000000(读取),&H80000000(设置)
 
-        If (res <> 0) Then
+        If (res <> ECan.ECANStatus.PCAN_ERROR_OK) Then
             If GUI = "zh" Then
                 MsgBox("工作模式配置错误！")
             Else
@@ -1405,7 +1405,7 @@ Partial Public Class Form1
         Next
     End Sub
     Private Sub LstDev_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles LstDev.KeyUp
-        If e.KeyValue = 13 Then  '回车
+        If e.KeyValue = Keys.Enter Then  '回车
             EditPara()
         End If
     End Sub
@@ -1432,17 +1432,17 @@ Partial Public Class Form1
     Private Sub txtEditPara_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs) Handles txtEditPara.KeyUp
         If labLVindex.Text = "" Then Exit Sub
         Dim ix As Integer = Val(labLVindex.Text)   '增加键盘的上下左右移动支持
-        If e.KeyValue = 38 AndAlso ix > 0 Then '上
+        If e.KeyValue = Keys.Up AndAlso ix > 0 Then '上
             LstDev.Focus()
             LstDev.Items(ix).Selected = False
             LstDev.Items(ix - 1).Selected = True
         End If
-        If e.KeyValue = 40 AndAlso ix < LstDev.Items.Count - 1 Then '下
+        If e.KeyValue = Keys.Down AndAlso ix < LstDev.Items.Count - 1 Then '下
             LstDev.Focus()
             LstDev.Items(ix).Selected = False
             LstDev.Items(ix + 1).Selected = True
         End If
-        If e.KeyValue = 13 Then '回车
+        If e.KeyValue = Keys.Enter Then '回车
             txtEditPara.Top = 1000
             txtEditPara.Left = 1000
             LstDev.Focus()
